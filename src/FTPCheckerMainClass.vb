@@ -282,6 +282,7 @@ Public Class FTPCheckerMainClass
 
         Select Case xType
             Case "Switch"
+                xfrd = File.ReadAllLines(My.Settings.FTPDirFile)
                 For i = 0 To xfrd.Length - 1
 
                     If Len(xfrd(i).ToString) > 3 Then

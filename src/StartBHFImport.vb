@@ -2,7 +2,7 @@
 ''' Entry point for the BHF run: the folder check runs first, then the import.
 ''' </summary>
 Public Class StartBHFImport
-    Public Sub Main()
+    Public Shared Sub Main()
         Call FTPCheckerMainClass.ReadFTPDir("BHF")
         Call FTPCheckerMainClass.ImportBHF()
     End Sub
