@@ -8,30 +8,26 @@ Public Class MemberOrthoTests
 
     <Fact>
     Public Sub MemberDownloadFetchesListsLogsAndRemovesFromSite()
-        Site.AddLogon("Mem", "Members/", "1")
-        Dim remote As String = Site.SiteFile("Members/members1.csv", 0)
-
-        Global.FTPChecker.FTPCheckerMainClass.ReadFTPDir("Member")
-
-        Dim local As String = Site.Folder & "Mem/members1.csv"
-        Assert.True(File.Exists(local))
-        Assert.False(File.Exists(remote))
-        Assert.Contains(local, Global.FTPChecker.FTPCheckerMainClass.xFiles2Import.Cast(Of String)())
-        Assert.Contains("FTPMonitor has downloaded " & local, File.ReadAllText(Site.Folder & "Mem/MemberImportLog" & Date.Today.ToString("yyyyMMdd") & ".txt"))
+        DownloadsListsAndLogs("Member", "Mem", "1", True)
     End Sub
 
     <Fact>
     Public Sub OrthoDownloadKeepsFilesOnSiteWhenRemoveFilesIsNotSet()
-        Site.AddLogon("Ortho", "Ortho/", "0")
-        Dim remote As String = Site.SiteFile("Ortho/ortho1.csv", 0)
+        DownloadsListsAndLogs("Ortho", "Ortho", "0", False)
+    End Sub
 
-        Global.FTPChecker.FTPCheckerMainClass.ReadFTPDir("Ortho")
+    ' The public call ReadFTPDir(job) with the logon row of logonType.
+    Private Sub DownloadsListsAndLogs(job As String, logonType As String, removeFiles As String, removedFromSite As Boolean)
+        Site.AddLogon(logonType, job & "/", removeFiles)
+        Dim remote As String = Site.SiteFile(job & "/" & job & "1.csv", 0)
 
-        Dim local As String = Site.Folder & "Ortho/ortho1.csv"
+        Global.FTPChecker.FTPCheckerMainClass.ReadFTPDir(job)
+
+        Dim local As String = Site.Folder & logonType & "/" & job & "1.csv"
         Assert.True(File.Exists(local))
-        Assert.True(File.Exists(remote))
+        Assert.Equal(removedFromSite, Not File.Exists(remote))
         Assert.Contains(local, Global.FTPChecker.FTPCheckerMainClass.xFiles2Import.Cast(Of String)())
-        Assert.Contains("FTPMonitor has downloaded " & local, File.ReadAllText(Site.Folder & "Ortho/OrthoImportLog" & Date.Today.ToString("yyyyMMdd") & ".txt"))
+        Assert.Contains("FTPMonitor has downloaded " & local, File.ReadAllText(Site.Folder & logonType & "/" & job & "ImportLog" & Date.Today.ToString("yyyyMMdd") & ".txt"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
