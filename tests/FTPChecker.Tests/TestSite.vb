@@ -45,7 +45,7 @@ Public Class TestSite
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
         listener.Stop()
-        Servers.Add(Process.Start(New ProcessStartInfo(program, String.Format(arguments, port)) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}))
+        Servers.Add(Process.Start(New ProcessStartInfo(program, String.Format(arguments, port)) With {.UseShellExecute = False}))
         For i As Integer = 1 To 300
             Try
                 Using client As New TcpClient("127.0.0.1", port)
