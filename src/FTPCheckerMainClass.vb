@@ -172,7 +172,7 @@ Public Class FTPCheckerMainClass
                             ' when testing import is not being done with fetch - inserting file count to stop from registering no files
                             xLoop += 1
 
-                            xMaxDateTime = xFiles.Item(i).FileDateTime.ToString
+                            If xMaxDateTime = String.Empty OrElse xFiles.Item(i).FileDateTime > CDate(xMaxDateTime) Then xMaxDateTime = xFiles.Item(i).FileDateTime.ToString
 
                         End If
                     Catch ex As Exception
@@ -357,6 +357,7 @@ Public Class FTPCheckerMainClass
                 PostDB(xFN.Name)
                 DoLogFileEntry("Database posted " & xFN.Name, "BHF")
                 Try
+                    System.IO.File.Delete(dsLogon.Tables("FTPDetails").Rows(0)("BackupFolder").ToString & xFN.Name)
                     xFN.MoveTo(dsLogon.Tables("FTPDetails").Rows(0)("BackupFolder").ToString & xFN.Name)
                     If System.IO.File.Exists(xEFileName) Then
                         System.IO.File.Delete(xEFileName)
@@ -425,6 +426,7 @@ Public Class FTPCheckerMainClass
         For Each xCol In xHeadArr
             MyTable.Columns.Add(New DataColumn())
         Next
+        tLine = sFile.ReadLine
 
         ' As long as there is data in the line read from the txt file keep on populating the DataTable
         Do Until tLine Is Nothing
@@ -788,6 +790,7 @@ Public Class FTPCheckerMainClass
             MsgBox("oops Could not store Record " & xising & vbCrLf & ex.Message)
             DoLogFileEntry("General Exccception File " & xFileName & vbCrLf & ex.Message, "BHF")
         End Try
+        xConn.Close()
 
     End Sub
 
@@ -871,7 +874,7 @@ Public Class FTPCheckerMainClass
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
             xServerlogon = UCase(xConnSet.ConnectionString)
-            xDBLoc = xServerlogon.Replace("DATABASESERVER\SQLEXPRESS", "TelderixServer")
+            xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
             xConnSet.ConnectionString = xDBLoc
@@ -895,7 +898,7 @@ Public Class FTPCheckerMainClass
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
             xServerlogon = UCase(xConnSet.ConnectionString)
-            xDBLoc = xServerlogon.Replace("DATABASESERVER\SQLEXPRESS", "TelderixServer")
+            xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
             xConnSet.ConnectionString = xDBLoc
@@ -927,7 +930,7 @@ Public Class FTPCheckerMainClass
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
             xServerlogon = UCase(xConnSet.ConnectionString)
-            xDBLoc = xServerlogon.Replace("DATABASESERVER\SQLEXPRESS", "TelderixServer")
+            xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
             xConnSet.ConnectionString = xDBLoc

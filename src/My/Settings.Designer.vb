@@ -249,17 +249,17 @@ Namespace My
                 Select Case PCName
                     Case "BARRYLAPTOP"
                         lConString = My.Settings.conClaims
-                        lConString = lConString.Replace("DALDANIA-VAIO", "BARRYLAPTOP")
+                        lConString = lConString.Replace("DALDANIA-VAIO", "BARRYLAPTOP").Replace("DATABASESERVER\SQLEXPRESS", "BARRYLAPTOP")
                         Me("conClaims") = lConString
                         Me("conEDI") = lConString.Replace("db_priteBex_Prod", "priteBexEDI")
                     Case "TELDERIXSERVER"
                         lConString = My.Settings.conClaims
-                        lConString = lConString.Replace("DALDANIA-VAIO", "TelderixServer")
+                        lConString = lConString.Replace("DALDANIA-VAIO", "TelderixServer").Replace("DATABASESERVER\SQLEXPRESS", "TelderixServer")
                         Me("conClaims") = lConString
                         Me("conEDI") = lConString.Replace("db_priteBex_Prod", "priteBexEDI")
                     Case "DALDANIA-VAIO"
                         lConString = My.Settings.conClaims
-                        lConString = lConString.Replace("DALDANIA-VAIO", "DALDANIA-VAIO")
+                        lConString = lConString.Replace("DALDANIA-VAIO", "DALDANIA-VAIO").Replace("DATABASESERVER\SQLEXPRESS", "DALDANIA-VAIO")
                         Me("conClaims") = lConString
                         Me("conEDI") = lConString.Replace("db_priteBex_Prod", "priteBexEDI")
                     Case "DATABASESERVER"

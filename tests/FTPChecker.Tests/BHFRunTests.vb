@@ -51,9 +51,12 @@ Public Class BHFRunTests
         Site.Query("db_priteBex_Prod", "INSERT INTO tblAddress (tType, tPhAd4) VALUES (@p0, @p1)", "HCP", "Durban")
         Site.Query("db_priteBex_Prod", "INSERT INTO tblMHCP (intBHFID, tSurname, FK_AddressID) VALUES (@p0, @p1, @p2)", "1001", "Botha", "1")
         SiteZip("TX261201.zip", 10, Line(0, "3003"))
+        File.WriteAllText(SaveFolder & "Backup/TX261213.zip", "an earlier backup of the same name")
         ' AU of the known practice 1001: Surname (13), Phys_Town (24) and Dispensing (48) flagged as changed.
         Dim changed As String = New String("0"c, 57).Remove(13, 1).Insert(13, "1").Remove(24, 1).Insert(24, "1").Remove(48, 1).Insert(48, "1")
-        SiteZip("TX261213.zip", 2, Line(0, "2002", 13, "Nkosi") & Line(13, "Smith", 24, "Cape Town", 48, "1", 54, "U", 56, changed))
+        ' The file starts with a header line of the field names.
+        Dim header As String = String.Join("|", Site.Query("db_priteBex_Prod", "SELECT * FROM tmpBHF").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        SiteZip("TX261213.zip", 2, header & vbCrLf & Line(0, "2002", 13, "Nkosi") & Line(13, "Smith", 24, "Cape Town", 48, "1", 54, "U", 56, changed))
 
         Dim log As String = RunBHF()
 
