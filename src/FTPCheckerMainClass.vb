@@ -873,7 +873,6 @@ Public Class FTPCheckerMainClass
         Dim xConnSet As New SqlConnection(My.Settings.conEDI)
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
-            xServerlogon = UCase(xConnSet.ConnectionString)
             xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
@@ -897,7 +896,6 @@ Public Class FTPCheckerMainClass
         Dim xConnSet As New SqlConnection(My.Settings.conClaims)
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
-            xServerlogon = UCase(xConnSet.ConnectionString)
             xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
@@ -929,7 +927,6 @@ Public Class FTPCheckerMainClass
         End If
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
-            xServerlogon = UCase(xConnSet.ConnectionString)
             xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
