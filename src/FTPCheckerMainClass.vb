@@ -5,8 +5,6 @@ Imports FTPChecker.Utilities.FTP
 
 Public Class FTPCheckerMainClass
 
-    Private Shared q As String = "'"
-
     ' Define Dataset used as global to all subs
     Public Shared dsLogon As New DataSet
     Public Shared xFiles2Import As New ArrayList
@@ -157,14 +155,12 @@ Public Class FTPCheckerMainClass
                 'Move datetime to end of last times day to make sure its really last time in so pick up the latest just in case import failed for latest file.
 
                 xDateConstraint = DateAdd(DateInterval.Hour, 23.9, xDateConstraint)
-                Dim xDTF2 As String
 
                 For i = 0 To xfleCount - 1
                     Try
                         If xFiles.item(i).size < 2000000 And xFiles.Item(i).FileDateTime < xDate And xFiles.Item(i).FileDateTime > xDateConstraint Then
                             xFiletoImport = xFiles.item(i).Path & "/" & xFiles.Item(i).FileName
                             xDSFile = dsLogon.Tables("FTPDetails").Rows(0)("SaveFolder").ToString & xFiles.Item(i).FileName
-                            xDTF2 = xFiles.Item(i).path.ToString
 
                             DoLogFileEntry("Trying to download " & xFiletoImport, "BHF")
                             xClient.Download(xFiletoImport, xDSFile, False)
@@ -204,8 +200,6 @@ Public Class FTPCheckerMainClass
                     xFiletoImport = xFiles.item(i).Path & "/" & xFiles.Item(i).FileName
                     xDSFile = dsLogon.Tables("FTPDetails").Rows(0)("SaveFolder").ToString & xFiles.Item(i).FileName
 
-                    Dim SavexFiletoImport = xFiles.item(i).path.ToString
-
                     xClient.Download(xFiletoImport, xDSFile, False)
 
                     'Delete file after download according to setting
@@ -234,8 +228,6 @@ Public Class FTPCheckerMainClass
 
                     xFiletoImport = xFiles.item(i).Path & "/" & xFiles.Item(i).FileName
                     xDSFile = dsLogon.Tables("FTPDetails").Rows(0)("SaveFolder").ToString & xFiles.Item(i).FileName
-
-                    Dim SavexFiletoImport = xFiles.item(i).path.ToString
 
                     xClient.Download(xFiletoImport, xDSFile, False)
 
@@ -403,7 +395,6 @@ Public Class FTPCheckerMainClass
         xConn.Close()
 
         Dim tLine As String = String.Empty
-        Dim n As Long = 0
         Dim sFile As New StreamReader(xFile)
 
 
@@ -438,7 +429,6 @@ Public Class FTPCheckerMainClass
             End If
 
 
-            n = n + 1
             tLine = sFile.ReadLine
 
         Loop
@@ -891,14 +881,12 @@ Public Class FTPCheckerMainClass
     Public Shared Sub GetBHFId(ByVal xBHFId As Integer, ByRef xFound As Boolean)
 
         Dim xCommand As String
-        Dim xServerlogon As String = "DATABASESERVER"
         Dim xDBLoc As String = String.Empty
         Dim xConnSet As New SqlConnection(My.Settings.conClaims)
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
             xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
-            xServerlogon = "TelderixServer"
             xConnSet.ConnectionString = xDBLoc
         End If
 
@@ -917,7 +905,6 @@ Public Class FTPCheckerMainClass
         End If
     End Sub
     Public Shared Function GetConnectionString(ByVal xDB As String) As SqlConnection
-        Dim xServerlogon As String = "DATABASESERVER"
         Dim xDBLoc As String = String.Empty
         Dim xConnSet As New SqlConnection
         If xDB = "priteBexEDI" Then
@@ -929,7 +916,6 @@ Public Class FTPCheckerMainClass
             ' Running on test desktop so change db accordingly
             xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
-            xServerlogon = "TelderixServer"
             xConnSet.ConnectionString = xDBLoc
         End If
         Return xConnSet
