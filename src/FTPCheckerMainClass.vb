@@ -111,7 +111,7 @@ Public Class FTPCheckerMainClass
                         xImpFname = xFiles.item(i).Path & "/" & xFiles.Item(i).FileName
 
                         xDSFile = My.Settings.FTPDownDir & xFiles.Item(i).FileName
-                        xSwitch = xFiles.item(i).path.ToString
+                        xSwitch = xFiles.item(i).path
                         If xSwitch.Contains("RENMEZA") Then
                             xDSFile = My.Settings.FTPDownDir_RENMEZA & xFiles.Item(i).FileName
                         End If
@@ -269,7 +269,6 @@ Public Class FTPCheckerMainClass
     Public Shared Sub ReadFTPDir(ByVal xType As String)
 
         Dim i As Integer
-        Dim xStr As String
         Dim xfrd() As String
 
         Select Case xType
@@ -277,13 +276,12 @@ Public Class FTPCheckerMainClass
                 xfrd = File.ReadAllLines(My.Settings.FTPDirFile)
                 For i = 0 To xfrd.Length - 1
 
-                    If Len(xfrd(i).ToString) > 3 Then
-                        My.Settings.FTPDir = Trim(xfrd(i).ToString)
+                    If Len(xfrd(i)) > 3 Then
+                        My.Settings.FTPDir = Trim(xfrd(i))
                         If My.Settings.FTPDir.StartsWith("/") Then
                             ' Nothing leave as is
                         Else
-                            xStr = My.Settings.FTPDir.Remove(0, 1)
-                            My.Settings.FTPDir = xStr
+                            My.Settings.FTPDir = My.Settings.FTPDir.Remove(0, 1)
                         End If
                         ReadFTPDirectory(xType)
 
@@ -559,8 +557,7 @@ Public Class FTPCheckerMainClass
                                             Case "Date"
 
                                                 If Len(rowValue.Value) > 0 Then
-                                                    Dim xDtTxt As String = rowValue.Value
-                                                    Dim xDt As String = xDtTxt.Substring(0, 4) & "-" & xDtTxt.Substring(4, 2) & "-" & xDtTxt.Substring(6, 2)
+                                                    Dim xDt As String = rowValue.Value.Substring(0, 4) & "-" & rowValue.Value.Substring(4, 2) & "-" & rowValue.Value.Substring(6, 2)
                                                     If IsDate(xDt) Then
                                                         Dim xParamName As String = "@s" & xSetParams.Count
                                                         xSQL = xSQL & xdrs(0)(2).ToString & " = " & xParamName & ", "
@@ -673,7 +670,7 @@ Public Class FTPCheckerMainClass
             Dim xcmdText As String
             Dim xdate As String
             Dim xdateEffDate As String
-            Dim xLastUpdate As Object
+            Dim xLastUpdate As String
 
             xConn.Open()
             xcmdText = "INSERT INTO [db_PriteBex_Prod].[dbo].[tblAddress] ([tType],[tPhAd1],[tPhAd2],[tPhAd3],[tPhAd4],[tPhPosCode],[tPosAd1],[tPosAd2]," &
@@ -806,7 +803,6 @@ Public Class FTPCheckerMainClass
             Case "BHF"
                 Dim xDate As String = DateTime.Today.ToString("yyyyMMdd")
                 Dim xFile As String = "BHFImportLog" & xDate & ".txt"
-                xFile = xFile.Replace("/", "")
                 xFile = dsLogon.Tables("FTPDetails").Rows(0)("LogFolder").ToString & xFile
                 Try
                     If System.IO.File.Exists(xFile) = True Then
@@ -822,7 +818,6 @@ Public Class FTPCheckerMainClass
             Case "Member"
                 Dim xDate As String = DateTime.Today.ToString("yyyyMMdd")
                 Dim xFile As String = "MemberImportLog" & xDate & ".txt"
-                xFile = xFile.Replace("/", "")
                 xFile = dsLogon.Tables("FTPDetails").Rows(0)("LogFolder").ToString & xFile
                 Try
                     If System.IO.File.Exists(xFile) = True Then
@@ -839,7 +834,6 @@ Public Class FTPCheckerMainClass
             Case "Ortho"
                 Dim xDate As String = DateTime.Today.ToString("yyyyMMdd")
                 Dim xFile As String = "OrthoImportLog" & xDate & ".txt"
-                xFile = xFile.Replace("/", "")
                 xFile = dsLogon.Tables("FTPDetails").Rows(0)("LogFolder").ToString & xFile
                 Try
                     If System.IO.File.Exists(xFile) = True Then
@@ -859,14 +853,12 @@ Public Class FTPCheckerMainClass
     Public Shared Sub GetLogonDetails(ByVal xFTPType As String)
         Dim xCommand As String
         Dim xServerlogon As String = "DATABASESERVER"
-        Dim xDBLoc As String = String.Empty
         Dim xConnSet As New SqlConnection(My.Settings.conEDI)
-        If My.Computer.Name.ToString = "TELDERIXSERVER" Then
+        If My.Computer.Name = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
-            xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
+            xConnSet.ConnectionString = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
 
             xServerlogon = "TelderixServer"
-            xConnSet.ConnectionString = xDBLoc
         End If
 
         xCommand = "Select * from tblFTPDEtails where Type = @Type AND System = @System"
@@ -881,13 +873,10 @@ Public Class FTPCheckerMainClass
     Public Shared Sub GetBHFId(ByVal xBHFId As Integer, ByRef xFound As Boolean)
 
         Dim xCommand As String
-        Dim xDBLoc As String = String.Empty
         Dim xConnSet As New SqlConnection(My.Settings.conClaims)
-        If My.Computer.Name.ToString = "TELDERIXSERVER" Then
+        If My.Computer.Name = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
-            xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
-
-            xConnSet.ConnectionString = xDBLoc
+            xConnSet.ConnectionString = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
         End If
 
         xCommand = "Select * from tblMHCP where intBHFID = " & xBHFId
@@ -905,18 +894,15 @@ Public Class FTPCheckerMainClass
         End If
     End Sub
     Public Shared Function GetConnectionString(ByVal xDB As String) As SqlConnection
-        Dim xDBLoc As String = String.Empty
         Dim xConnSet As New SqlConnection
         If xDB = "priteBexEDI" Then
             xConnSet.ConnectionString = My.Settings.conEDI
         Else
             xConnSet.ConnectionString = My.Settings.conClaims
         End If
-        If My.Computer.Name.ToString = "TELDERIXSERVER" Then
+        If My.Computer.Name = "TELDERIXSERVER" Then
             ' Running on test desktop so change db accordingly
-            xDBLoc = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
-
-            xConnSet.ConnectionString = xDBLoc
+            xConnSet.ConnectionString = Replace(xConnSet.ConnectionString, "DATABASESERVER\SQLEXPRESS", "TelderixServer", Compare:=CompareMethod.Text)
         End If
         Return xConnSet
     End Function

@@ -221,7 +221,7 @@ Namespace My
             Dim lConString As String
             If My.Application.IsNetworkDeployed Then
                 Dim PCName As String
-                PCName = My.Computer.Name.ToString.ToUpper
+                PCName = My.Computer.Name.ToUpper
                 lConString = My.Settings.conClaims
                 lConString = lConString.Replace("DALDANIA-VAIO", "DATABASESERVER\SQLEXPRESS")
                 Me("conClaims") = lConString
@@ -244,7 +244,7 @@ Namespace My
                 End If
             Else
                 Dim PCName As String
-                PCName = My.Computer.Name.ToString.ToUpper
+                PCName = My.Computer.Name.ToUpper
 
                 Select Case PCName
                     Case "BARRYLAPTOP"
