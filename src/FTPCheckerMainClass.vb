@@ -252,11 +252,11 @@ Public Class FTPCheckerMainClass
     End Sub
 
     Public Shared Sub SaveTextToFile(ByVal strData As String, Optional ByVal ErrInfo As String = "")
-        Dim objReader As StreamWriter
+        Dim objWriter As StreamWriter
         Try
-            objReader = File.AppendText(My.Settings.FTPLogFile)
-            objReader.WriteLine(strData)
-            objReader.Close()
+            objWriter = File.AppendText(My.Settings.FTPLogFile)
+            objWriter.WriteLine(strData)
+            objWriter.Close()
         Catch Ex As Exception
             ErrInfo = Ex.Message
 
@@ -269,15 +269,15 @@ Public Class FTPCheckerMainClass
     Public Shared Sub ReadFTPDir(ByVal xType As String)
 
         Dim i As Integer
-        Dim xfrd() As String
+        Dim xDirLines() As String
 
         Select Case xType
             Case "Switch"
-                xfrd = File.ReadAllLines(My.Settings.FTPDirFile)
-                For i = 0 To xfrd.Length - 1
+                xDirLines = File.ReadAllLines(My.Settings.FTPDirFile)
+                For i = 0 To xDirLines.Length - 1
 
-                    If Len(xfrd(i)) > 3 Then
-                        My.Settings.FTPDir = Trim(xfrd(i))
+                    If Len(xDirLines(i)) > 3 Then
+                        My.Settings.FTPDir = Trim(xDirLines(i))
                         If My.Settings.FTPDir.StartsWith("/") Then
                             ' Nothing leave as is
                         Else
@@ -301,9 +301,9 @@ Public Class FTPCheckerMainClass
 
         If My.Settings.UpdateFTPSite Then
             Dim xFTPClient As New FTPClient(My.Settings.FTPHost, My.Settings.FTPUser, My.Settings.FTPPwd, False)
-            Dim xxArr() = xFileName.Split("\")
+            Dim xPathParts() = xFileName.Split("\")
 
-            xFTPClient.Upload(xFileName, My.Settings.FTPOutDir & xxArr(xxArr.Length - 1))
+            xFTPClient.Upload(xFileName, My.Settings.FTPOutDir & xPathParts(xPathParts.Length - 1))
         End If
     End Sub
 
@@ -460,7 +460,7 @@ Public Class FTPCheckerMainClass
         xDA.Fill(xBHFInfoSet, "BHF")
         xQuery = "Select * from tblMapping"
         Dim xDA2 As New SqlDataAdapter(xQuery, xConn)
-        xDA2.Fill(xBHFInfoSet, "Mappng")
+        xDA2.Fill(xBHFInfoSet, "Mapping")
         xConn.Open()
         Dim xBHFI As Integer = xBHFInfoSet.Tables("BHF").Rows.Count
         Dim xFndBHF As Boolean = False
@@ -472,10 +472,10 @@ Public Class FTPCheckerMainClass
         Dim xAdrSQL As String
 
         Dim xdrs() As DataRow
-        Dim xDTd As Integer
+        Dim xColIdx As Integer
         Dim xDtString As String
         Dim xDtStr As String
-        Dim xDimeRows As Dictionary(Of Integer, String)
+        Dim xChangedValues As Dictionary(Of Integer, String)
 
 
         For xLoop = 0 To xBHFI - 1
@@ -505,24 +505,24 @@ Public Class FTPCheckerMainClass
 
                 Case "Update"
                     xUpdate += 1
-                    xDimeRows = New Dictionary(Of Integer, String)
+                    xChangedValues = New Dictionary(Of Integer, String)
                     Dim xSetParams As New List(Of SqlParameter)
                     Dim xAdrParams As New List(Of SqlParameter)
-                    For xDTd = 0 To xChangeCode.Length - 1
-                        If xChangeCode.Substring(xDTd, 1) = "1" Then
+                    For xColIdx = 0 To xChangeCode.Length - 1
+                        If xChangeCode.Substring(xColIdx, 1) = "1" Then
 
-                            xDimeRows.Add(xDTd + 1, xBHFInfoSet.Tables("BHF").Rows(xLoop)(xDTd))
+                            xChangedValues.Add(xColIdx + 1, xBHFInfoSet.Tables("BHF").Rows(xLoop)(xColIdx))
 
                         End If
-                    Next xDTd
+                    Next xColIdx
                     Dim rowValue As KeyValuePair(Of Integer, String)
                     ' add content value insert
-                    If xDimeRows IsNot Nothing Then
-                        For Each rowValue In xDimeRows
+                    If xChangedValues IsNot Nothing Then
+                        For Each rowValue In xChangedValues
 
                             ' Check Columbn for data mapping
                             xDtString = "intBHFSeqNO = '" & rowValue.Key & "'"
-                            xdrs = xBHFInfoSet.Tables(1).Select(xDtString, "", DataViewRowState.OriginalRows)
+                            xdrs = xBHFInfoSet.Tables("Mapping").Select(xDtString, "", DataViewRowState.OriginalRows)
                             If xdrs.Length > 0 Then
                                 ' Found match see what data table to update
                                 ' 0= iCDTMS 1= iBHFEDI 2 = iDB column 3 = iBHFEDI column 4 = LOOKUP Table 5 = Data Type
@@ -616,7 +616,7 @@ Public Class FTPCheckerMainClass
 
         Dim xBHFInfoSet As New DataSet
         Dim xQid As Integer
-        Dim xising As Integer
+        Dim xItemIdx As Integer
 
 
         Dim xQuery As String = "Select * from tblMHCP where id = -1"
@@ -659,9 +659,9 @@ Public Class FTPCheckerMainClass
             xADR("tPhyProvince") = xDatarow("Physical_Province_Code")
 
             xBHFInfoSet.Tables("tblAddress").Rows.Add(xADR)
-            For xising = 1 To xADR.ItemArray.Length - 1
-                If IsDBNull(xADR.Item(xising)) Then
-                    xADR.Item(xising) = ""
+            For xItemIdx = 1 To xADR.ItemArray.Length - 1
+                If IsDBNull(xADR.Item(xItemIdx)) Then
+                    xADR.Item(xItemIdx) = ""
                 End If
             Next
 
@@ -707,9 +707,9 @@ Public Class FTPCheckerMainClass
             xDR.Item("tBnkAccNo") = xDatarow("Bank_Account_No")
             xDR.Item("tBnkAccType") = xDatarow("Account_Type")
             'Date formatting
-            Dim xxdt As String = xDatarow("Registration_Date")
-            xxdt = xxdt.Substring(0, 4) & "-" & xxdt.Substring(4, 2) & "-" & xxdt.Substring(6, 2)
-            xDR.Item("dRegStartDate") = xxdt
+            Dim xRegDate As String = xDatarow("Registration_Date")
+            xRegDate = xRegDate.Substring(0, 4) & "-" & xRegDate.Substring(4, 2) & "-" & xRegDate.Substring(6, 2)
+            xDR.Item("dRegStartDate") = xRegDate
             xDR.Item("tLUPUser") = "BHFAdd_" & xFileName
             xDR.Item("tLUPDate") = DateTime.Now.ToString("u").Substring(0, 10)
             xDR.Item("tVATNo") = xDatarow.Item("VAT_No")
@@ -764,7 +764,7 @@ Public Class FTPCheckerMainClass
                 Dim xCmd3 As SqlCommand = InsertValuesCommand(xcmdText, New Object() {
                     xDR.Item(1), xDR.Item(2), xDR.Item(3), xDR.Item(4), xDR.Item(5), xDR.Item(6), xDR.Item(7), xDR.Item(8), xDR.Item(9), SqlText(xDR.Item(10)) & " ",
                     xDR.Item(11), xDR.Item(12), xDR.Item(13), xDR.Item(14), xDR.Item(15), xDR.Item(16), xDR.Item(17), xDR.Item(18), xDR.Item(19), xDR.Item(20),
-                    xDR.Item(21), xDR.Item(22), xxdt, xDR.Item(24), xDR.Item(25), xDR.Item(26), xDR.Item(27), xDR.Item(28), DateTime.Now.ToString("u").Substring(0, 10), SqlText(xDR.Item(30)) & " ", xDR.Item(31), xDR.Item(32), xDR.Item(33), xDR.Item(34), xDR.Item(35), xDR.Item(36), xDR.Item(37), xDR.Item(38),
+                    xDR.Item(21), xDR.Item(22), xRegDate, xDR.Item(24), xDR.Item(25), xDR.Item(26), xDR.Item(27), xDR.Item(28), DateTime.Now.ToString("u").Substring(0, 10), SqlText(xDR.Item(30)) & " ", xDR.Item(31), xDR.Item(32), xDR.Item(33), xDR.Item(34), xDR.Item(35), xDR.Item(36), xDR.Item(37), xDR.Item(38),
                     xDR.Item(39), xDR.Item(40), xDR.Item(41), xDispense, xdateEffDate, xLastUpdate, xDR.Item(45), xDR.Item(46), xDR.Item(47), xDR.Item(48), xDR.Item(49)}, ")", xConn)
                 xCmd3.ExecuteNonQuery()
 
@@ -774,7 +774,7 @@ Public Class FTPCheckerMainClass
             End Try
 
         Catch ex As Exception
-            MsgBox("oops Could not store Record " & xising & vbCrLf & ex.Message)
+            MsgBox("oops Could not store Record " & xItemIdx & vbCrLf & ex.Message)
             DoLogFileEntry("General Exccception File " & xFileName & vbCrLf & ex.Message, "BHF")
         End Try
         xConn.Close()
