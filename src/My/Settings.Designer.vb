@@ -259,7 +259,7 @@ Namespace My
                         Me("conEDI") = lConString.Replace("db_priteBex_Prod", "priteBexEDI")
                     Case "DALDANIA-VAIO"
                         lConString = My.Settings.conClaims
-                        lConString = lConString.Replace("DALDANIA-VAIO", "DALDANIA-VAIO").Replace("DATABASESERVER\SQLEXPRESS", "DALDANIA-VAIO")
+                        lConString = lConString.Replace("DATABASESERVER\SQLEXPRESS", "DALDANIA-VAIO")
                         Me("conClaims") = lConString
                         Me("conEDI") = lConString.Replace("db_priteBex_Prod", "priteBexEDI")
                     Case "DATABASESERVER"
